@@ -686,12 +686,13 @@ L0:
                         'Check if next price refresh time due to begin new promo times soon.
                         'Test in order of most likely occurrence.
 
-                        If (dtmStartTimePromo > SiteNow() AndAlso CInt(dtmStartTimePromo.ToString("HHmm")) < CInt(mstrNextRefreshTime)) Then
+                        If (dtmStartTimePromo > SiteNow() AndAlso dtmStartTimePromo.Date = dtmRefresh.Date AndAlso CInt(dtmStartTimePromo.ToString("HHmm")) < CInt(mstrNextRefreshTime)) Then
                             ' Candidates are compared by clock time (HHmm) only, against the
-                            ' smallest value found so far.
+                            ' smallest value found so far. Only times later today count: a time
+                            ' of tomorrow would read as one that has passed.
                             mstrNextRefreshTime = Format(CInt(dtmStartTimePromo.ToString("HHmm")), "0000")
                         End If
-                        If (dtmEndTimePromo > SiteNow() AndAlso CInt(dtmEndTimePromo.ToString("HHmm")) < CInt(mstrNextRefreshTime)) Then
+                        If (dtmEndTimePromo > SiteNow() AndAlso dtmEndTimePromo.Date = dtmRefresh.Date AndAlso CInt(dtmEndTimePromo.ToString("HHmm")) < CInt(mstrNextRefreshTime)) Then
                             mstrNextRefreshTime = Format(CInt(dtmEndTimePromo.ToString("HHmm")), "0000")
                         End If
 
@@ -795,9 +796,10 @@ L0:
 
             Next
             ' A negative result means the price-off exceeded the base price, and the promotion is
-            ' then ignored. Otherwise the promotion replaces the list or retail price and decides
-            ' whether the standard POS discount may still apply.
-            If curBestPromoPrice >= 0 Then
+            ' then ignored, as are group sales promotions when the item has no other. Otherwise the
+            ' promotion replaces the list or retail price and decides whether the standard POS
+            ' discount may still apply.
+            If curBestPromoPrice >= 0 AndAlso Not clsPromotion.IsGroupSalesPromo Then
                 dblPromoPrice = curBestPromoPrice
                 'Remember if Standard Discount is allowed or not
                 blnAllowStandardDiscount = blnPromoDiscountAllowed
@@ -1004,10 +1006,11 @@ L0:
 
     Public ReadOnly Property PromoDiscount(ByVal lIndex As Integer) As Decimal
         Get
-            ' Returns 0 when the item has no promotion other than group sales promotions.
+            ' The promotion's discount (PromotionD_curDiscount). Returns 0 when the item has no
+            ' promotion other than group sales promotions.
             For Each clsPromotion As Promotion In maPriceBook(lIndex).Promotions
                 If Not clsPromotion.IsGroupSalesPromo Then
-                    Return clsPromotion.PromoDiscountAmt
+                    Return clsPromotion.PromoDiscountPerc
 
                 End If
             Next

@@ -100,6 +100,8 @@ Namespace Deals
     Partial Public Class DeleteSoldItemEventArgs
         Inherits EventArgs
 
+        Private m_Items As IList(Of OrderItem)
+
 #Region "Constructors"
 
         ''' <summary>
@@ -131,8 +133,10 @@ Namespace Deals
 #Region "Member Variables"
 
         Private m_Code As String
+        Private m_CurrentItem As OrderItem
         Private m_AllowConcessionsInPackages As Boolean
         Private m_AllowTicketsInPackages As Boolean
+        Private m_Items As IList(Of OrderItem)
 
 #End Region
 

@@ -220,7 +220,7 @@ Namespace Deals
 
                     ' For a Decimal this means a minimum above 0. Value-group slots are counted
                     ' only as value-group slots, never as mandatory, even when IsMandatory is set.
-                    If item.Group.MinimumValueRequired > Nothing Then
+                    If item.Group IsNot Nothing AndAlso item.Group.MinimumValueRequired > Nothing Then
                         Me.m_ValueGroupItemCount -= 1
                     ElseIf item.IsMandatory Then
                         Me.m_MandatoryItemCount -= 1
@@ -241,7 +241,7 @@ Namespace Deals
                 For Each item As Item In e.NewItems
                     AddHandler item.OrderItemChanged, AddressOf Me.OnOrderItemChanged
 
-                    If item.Group.MinimumValueRequired > Nothing Then
+                    If item.Group IsNot Nothing AndAlso item.Group.MinimumValueRequired > Nothing Then
                         Me.m_ValueGroupItemCount += 1
                     ElseIf item.IsMandatory Then
                         Me.m_MandatoryItemCount += 1
@@ -262,7 +262,7 @@ Namespace Deals
         ''' </summary>
         Private Sub OnOrderItemChanged(ByVal sender As Object, ByVal e As EventArgs)
             Dim item As Item = sender
-            If item.Group.MinimumValueRequired > Nothing Then
+            If item.Group IsNot Nothing AndAlso item.Group.MinimumValueRequired > Nothing Then
                 Dim count As Integer
                 Dim value As Decimal
                 For Each dealItem In Me.m_Items

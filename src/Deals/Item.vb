@@ -23,6 +23,7 @@ Namespace Deals
 #Region "Member Variables"
 
         Private m_Group As Group
+        Private m_OrderItem As OrderItem
         Private m_IsMandatory As Boolean
         Private m_IsProvisional As Boolean
         Private m_OriginalValue As Decimal

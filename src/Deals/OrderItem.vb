@@ -1,5 +1,11 @@
 Namespace Deals
 
+  ''' <summary>
+  ''' A sale on the point-of-sale's order. What it is (its item, or its film and ticket type) belongs to
+  ''' the point-of-sale's subclass, which sets OriginalValue and Cost and answers IsMatch and
+  ''' IsParentPackage. A clone equals the order item that it came from and shares its deal state, so a
+  ''' deal applied through a clone is seen on the point-of-sale's own order item.
+  ''' </summary>
   Partial Public MustInherit Class OrderItem
     Implements ICloneable
 
@@ -8,6 +14,11 @@ Namespace Deals
     Private m_OriginalValue As Decimal
     Private m_NewValue As Decimal
     Private m_Cost As Decimal
+    ' The order item that the clones came from; Nothing on that order item itself.
+    Private m_Source As OrderItem
+    ' The deal state lives on the source, which its clones share.
+    Private m_Deal As Deal
+    Private m_AvailableDeals As New List(Of Deal)
 
     Protected Friend Property SaleDateTime As Date
     Protected Friend Property IsPackageItem As Boolean
@@ -45,6 +56,10 @@ Namespace Deals
       End Set
     End Property
 
+    ''' <summary>
+    ''' Any code in the assembly can set NewValue to apply a discount, while only subtypes can
+    ''' set OriginalValue and Cost.
+    ''' </summary>
     Public Property NewValue As Decimal
       Get
         Return m_NewValue
@@ -60,10 +75,32 @@ Namespace Deals
         Return m_Cost
       End Get
       Protected Set(ByVal value As Decimal)
-        m_Cost = value
+        m_Cost = value ' we need this value to perform complete manual edit of a ticket
       End Set
     End Property
+
+    ''' <summary>
+    ''' The deal applied to this order item, or Nothing.
+    ''' </summary>
+    Public ReadOnly Property Deal As Deal
+      Get
+        Return Source.m_Deal
+      End Get
+    End Property
+
+    ''' <summary>
+    ''' The deal applied to this order item. Linked deals (bundles) are not made by this library, so
+    ''' the flag that asks for them gives the same deal.
+    ''' </summary>
+    Default Public ReadOnly Property Item(ByVal linked As Boolean) As Deal
+      Get
+        Return Source.m_Deal
+      End Get
+    End Property
     '-----------------------------------------------------------------
+    ''' <summary>
+    ''' Both kind flags default to False, so an item that no subtype marks reports neither.
+    ''' </summary>
     Protected Friend Overridable ReadOnly Property IsConcession As Boolean
       Get
         Return False
@@ -76,11 +113,70 @@ Namespace Deals
       End Get
     End Property
 
+    ''' <summary>
+    ''' Items count as valid unless a subtype overrides this.
+    ''' </summary>
     Protected Friend Overridable ReadOnly Property IsValid As Boolean
       Get
         Return True
       End Get
     End Property
+
+    ''' <summary>
+    ''' Whether this order item is one that the component (a ConcessionComponent or TicketComponent)
+    ''' describes.
+    ''' </summary>
+    Protected Friend MustOverride Function IsMatch(ByVal component As Component) As Boolean
+
+    ''' <summary>
+    ''' Whether this order item is the package that holds orderItem.
+    ''' </summary>
+    Protected Friend MustOverride Function IsParentPackage(ByVal orderItem As OrderItem) As Boolean
+
+    Private ReadOnly Property Source As OrderItem
+      Get
+        Return If(m_Source, Me)
+      End Get
+    End Property
+
+    Public Function Clone() As Object Implements ICloneable.Clone
+      Dim result As OrderItem = CType(MemberwiseClone(), OrderItem)
+      result.m_Source = Source
+      Return result
+    End Function
+
+    Public Overrides Function Equals(ByVal obj As Object) As Boolean
+      Return TypeOf obj Is OrderItem AndAlso CType(obj, OrderItem).Source Is Source
+    End Function
+
+    Public Overrides Function GetHashCode() As Integer
+      Return Runtime.CompilerServices.RuntimeHelpers.GetHashCode(Source)
+    End Function
+
+    Friend Sub AddToAvailableDeals(ByVal deal As Deal)
+      If Not Source.m_AvailableDeals.Contains(deal) Then Source.m_AvailableDeals.Add(deal)
+    End Sub
+
+    Friend Sub RemoveFromAvailableDeals(ByVal deal As Deal)
+      Source.m_AvailableDeals.Remove(deal)
+    End Sub
+
+    ''' <summary>
+    ''' A deal applies only to a valid order item that it was made available to.
+    ''' </summary>
+    Friend Function CanApplyDeal(ByVal deal As Deal) As Boolean
+      Return IsValid AndAlso Source.m_AvailableDeals.Contains(deal)
+    End Function
+
+    Friend Sub ApplyDeal(ByVal deal As Deal, ByVal updateValue As Boolean, ByVal newValue As Decimal)
+      Source.m_Deal = deal
+      If updateValue Then Source.NewValue = newValue
+    End Sub
+
+    Friend Sub RevokeDeal()
+      Source.m_Deal = Nothing
+      Source.NewValue = OriginalValue
+    End Sub
 
   End Class
 
