@@ -153,12 +153,13 @@ Namespace Calrevel.Data
             Dim dayOf As Match = Regex.Match(inner, "^\s*FLOOR\s*\(\s*CAST\s*\((.*)\s+AS\s+FLOAT\s*\)\s*\)\s+AS\s+DATETIME\s*$", Options)
             Dim asDate As Match = Regex.Match(inner, "^(.*)\s+AS\s+DATETIME\s*$", Options)
             Dim addDays As Match = Regex.Match(inner, "^\s*DAY\s*,\s*([-+]?\d+)\s*,(.*)$", Options)
+            Dim isCast As Boolean = found.Groups(1).Value.Equals("CAST", StringComparison.OrdinalIgnoreCase)
             Dim text As String
-            If found.Groups(1).Value.Equals("DATEADD", StringComparison.OrdinalIgnoreCase) AndAlso addDays.Success Then
+            If Not isCast AndAlso addDays.Success Then
                 text = "datetime(" & Rewrite(addDays.Groups(2).Value) & ", '" & addDays.Groups(1).Value & " days')"
-            ElseIf found.Groups(1).Value.Equals("CAST", StringComparison.OrdinalIgnoreCase) AndAlso dayOf.Success Then
+            ElseIf isCast AndAlso dayOf.Success Then
                 text = "datetime(date(" & Rewrite(dayOf.Groups(1).Value) & "))"
-            ElseIf found.Groups(1).Value.Equals("CAST", StringComparison.OrdinalIgnoreCase) AndAlso asDate.Success Then
+            ElseIf isCast AndAlso asDate.Success Then
                 text = "datetime(" & Rewrite(asDate.Groups(1).Value) & ")"
             Else
                 text = sql.Substring(found.Index, open - found.Index + 1) & Rewrite(inner) & ")"

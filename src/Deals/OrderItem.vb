@@ -94,7 +94,7 @@ Namespace Deals
     ''' </summary>
     Default Public ReadOnly Property Item(ByVal linked As Boolean) As Deal
       Get
-        Return Source.m_Deal
+        Return Deal
       End Get
     End Property
     '-----------------------------------------------------------------
