@@ -476,6 +476,7 @@ L0:
             sCmd.AppendLine(" WHERE    Item_strStatus = 'A' AND (ISNULL(Item_strAllowPOSSales,'Y') = 'Y') ")
             sCmd.AppendLine(" ORDER BY Item_strItemId ")
             If SQLOpenResultSet(sCmd.ToString(), "PriceBookItemMasterPrices") = False Then
+                msErrorMsg = "Unable to read tblItem - see CalrevelDBEngine Log."
                 LoadItemMasterPrices = False
             Else
                 intItemIdx = -1

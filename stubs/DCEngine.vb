@@ -2,8 +2,8 @@
 ' The site database is SQL Server; this engine hands the queries to SQLite through Microsoft.Data.Sqlite
 ' and runs them for real. The setting CALREVEL_SITE_DB (a SQLite connection string, such as
 ' "Data Source=site.db") says which database. The few T-SQL forms that clsPriceBook sends are rewritten
-' into SQLite first; dates are stored as ISO text. A result set is held as a DataTable, which
-' PersistResultSet saves as XML with its schema and which a disconnected OpenResultSet reads back.
+' into SQLite first; dates are stored as ISO text. A result set is held as a DataTable of Object columns,
+' which PersistResultSet saves as XML with its schema and which a disconnected OpenResultSet reads back.
 Imports System.Text.RegularExpressions
 Imports Calrevel.Common.Logging
 Imports Microsoft.Data.Sqlite
@@ -45,13 +45,18 @@ Namespace Calrevel.Data
                 Else
                     Using connection = Connect(), command = connection.CreateCommand()
                         command.CommandText = ToSQLite(sql)
-                        Using data As New DataSet() With {.EnforceConstraints = False}, reader = command.ExecuteReader()
-                            data.Tables.Add(m_Results)
-                            m_Results.Load(reader)
+                        ' SQLite types each value on its own (a DECIMAL 6.00 is kept as the integer 6), so
+                        ' the columns are of type Object and each value keeps the type that it comes with.
+                        Using reader = command.ExecuteReader()
+                            For column = 0 To reader.FieldCount - 1
+                                m_Results.Columns.Add(reader.GetName(column), GetType(Object))
+                            Next
+                            Dim values(reader.FieldCount - 1) As Object
+                            While reader.Read()
+                                reader.GetValues(values)
+                                m_Results.Rows.Add(values)
+                            End While
                         End Using
-                        ' The keys that the reader reports are those of its tables; a result set may repeat them.
-                        m_Results.PrimaryKey = Nothing
-                        m_Results.Constraints.Clear()
                     End Using
                 End If
                 Return True

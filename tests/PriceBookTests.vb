@@ -16,13 +16,15 @@ Public Class PriceBookTests
         m_Site.Item("COLA", 3D, "DRINK")
         m_Site.Item("OLD", 9D, status:="I")
         m_Site.Item("POP", 5D)
+        m_Site.Item("TEA", 3.2D, "DRINK")
         m_Site.PriceList("EVE", "POP", 4.5D, 1000, 1559)
-        m_Site.Promotion("DRINKS", classCode:="DRINK", priceOff:=0.5D)
+        m_Site.Promotion("DRINKS", classCode:="DRINK", priceOff:=0.7D)
 
         Dim priceBook = m_Site.Load()
 
         Assert.Equal(4.5D, Best(priceBook, "POP"))
-        Assert.Equal(2.5D, Best(priceBook, "COLA"))
+        ' A price with cents after whole ones.
+        Assert.Equal({2.3D, 2.5D}, {"COLA", "TEA"}.Select(Function(id) Best(priceBook, id)))
         Assert.Equal(-1, priceBook.GetItemIndex("OLD"))
         ' The list ends at 15:59, so the book is due again at 16:00.
         Assert.Equal(SiteDb.Moment.Date.AddHours(16), priceBook.NextRefreshTime)
@@ -78,6 +80,7 @@ Public Class PriceBookTests
     Public Sub RetailPrice_FullPrice_AndItemIndex()
         m_Site.Item("A", 5D)
         m_Site.Item("B", 6D)
+        m_Site.Item("C", 3.2D)
         m_Site.PriceList("PL", "B", 5.5D, 0, 0)
         m_Site.Promotion("FIX", "B", price:=1D)
         Dim priceBook = m_Site.Load()
@@ -86,9 +89,9 @@ Public Class PriceBookTests
         Assert.Equal(1, priceBook.GetItemIndex("B"))
         Assert.True(priceBook.GetItemRetailPrice(price, strItemId:="B"))
         Assert.Equal(5.5D, price)
-        Assert.True(priceBook.GetItemRetailPrice(price, 0))
-        Assert.Equal(5D, price)
-        Assert.Equal((5D, 5.5D), (priceBook.FullPrice(0), priceBook.FullPrice(1)))
+        Assert.True(priceBook.GetItemRetailPrice(price, 2))
+        Assert.Equal(3.2D, price)
+        Assert.Equal((5D, 5.5D, 3.2D), (priceBook.FullPrice(0), priceBook.FullPrice(1), priceBook.FullPrice(2)))
         Assert.False(priceBook.GetItemRetailPrice(price, strItemId:="NONE"))
         Assert.Contains("Item not found : NONE", priceBook.ErrorMsg)
         Assert.False(priceBook.GetItemRetailPrice(price))
@@ -193,6 +196,8 @@ Public Class PriceBookTests
     <Fact>
     Public Sub Offline_LoadPersistsEachResultSet_AndADisconnectedLoadReadsThem()
         m_Site.Item("A", 5D)
+        m_Site.Item("B", 6D)
+        m_Site.Item("C", 3.2D)
         m_Site.PriceList("PL", "A", 4D, 0, 0)
         Dim folder = IO.Directory.CreateTempSubdirectory().FullName & IO.Path.DirectorySeparatorChar
         Dim online = SiteDb.NewPriceBook()
@@ -208,11 +213,14 @@ Public Class PriceBookTests
         offline.CalrevelDBEngine = engine
         offline.OfflineTablesPathName = folder
         Assert.True(offline.LoadPriceBook(), offline.ErrorMsg)
-        Assert.Equal(4D, Best(offline, "A"))
+        Assert.Equal((4D, 3.2D), (Best(offline, "A"), Best(offline, "C")))
 
         IO.File.Delete(folder & "PriceBookPromoList")
         Assert.False(offline.LoadPriceBook())
         Assert.Equal("Unable to read Promotion table(s) - see CalrevelDBEngine Log.", offline.ErrorMsg)
+        IO.File.Delete(folder & "PriceBookItemMasterPrices")
+        Assert.False(offline.LoadPriceBook())
+        Assert.Equal("Unable to read tblItem - see CalrevelDBEngine Log.", offline.ErrorMsg)
     End Sub
 
     ''' <summary>
