@@ -49,10 +49,10 @@ Public Class clsPriceBook
         blnLoadPriceBookOK = False
         msErrorMsg = ""
         If (mDBEngine Is Nothing) Then
-            ' Once this runs, errors in the rest of this function continue with the next statement
-            ' instead of jumping to L0.
+            ' Only a failure to make the engine is passed over; later errors jump to L0 again.
             On Error Resume Next
             mDBEngine = New DCEngine
+            On Error GoTo L0
         End If
         ' This is set before any load, so a failed load leaves NextRefreshTime at the current site
         ' time.

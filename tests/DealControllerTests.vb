@@ -71,6 +71,13 @@ Public Class DealControllerTests
         Assert.Same(deal, pop.Deal)
         Assert.Same(deal, cola.Deal)
         Assert.Equal((4D, 1.5D, 3.5D), (pop.NewValue, cola.NewValue, deal.Savings))
+
+        ' A popcorn dearer in the deal (4.00 for a 3.00 one) is refused while the drink's group can
+        ' save no more than 0.50 of that.
+        Dim dear As New Order(ComboController())
+        dear.Controller.DealTypes(0).Groups(1).MaximumSavings = 0.5D
+        dear.Sell(New Concession("POP", 3D))
+        Assert.Empty(dear.Controller.AvailableDeals)
     End Sub
 
     <Fact>
@@ -249,6 +256,8 @@ Public Class DealControllerTests
     <Fact>
     Public Sub Serialization_LoadedDealTypesSurvive_WithNewEmptyOrderLists()
         Dim controller = ComboController()
+        ' The point-of-sale's handlers, of a class that is not serializable, stay behind.
+        Dim subscribed As New Order(controller)
         Dim copy = SiteDb.RoundTrip(controller)
 
         Assert.Empty(copy.AvailableDeals)
@@ -256,6 +265,7 @@ Public Class DealControllerTests
         Dim order As New Order(copy)
         order.Sell(New Concession("POP", 6D), New Concession("COLA", 3D, "DRINK"))
         Assert.Equal(3.5D, copy.ActiveDeals.Single().Savings)
+        Assert.Equal((1, 0), (order.Applied, subscribed.Applied))
     End Sub
 
 End Class

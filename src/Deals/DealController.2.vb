@@ -6,14 +6,14 @@ Namespace Deals
 	''' User input and selling are done through the events.
 	''' </summary>
 	<Serializable> Public Class DealController
-		' Events
-		Public Event GetOrderItems As EventHandler(Of GetOrderItemsEventArgs)
-		Public Event DealApplied As EventHandler
-		Public Event SelectConcession As EventHandler(Of SelectItemEventArgs)
-		Public Event SelectTicket As EventHandler(Of SelectItemEventArgs)
-		Public Event SellConcession As EventHandler(Of SellDealItemEventArgs)
-		Public Event SellTicket As EventHandler(Of SellDealItemEventArgs)
-		Public Event DeleteSoldItems As EventHandler(Of DeleteSoldItemEventArgs)
+		' Events; their handlers are the point-of-sale's and are not serialized.
+		<NonSerialized()> Public Event GetOrderItems As EventHandler(Of GetOrderItemsEventArgs)
+		<NonSerialized()> Public Event DealApplied As EventHandler
+		<NonSerialized()> Public Event SelectConcession As EventHandler(Of SelectItemEventArgs)
+		<NonSerialized()> Public Event SelectTicket As EventHandler(Of SelectItemEventArgs)
+		<NonSerialized()> Public Event SellConcession As EventHandler(Of SellDealItemEventArgs)
+		<NonSerialized()> Public Event SellTicket As EventHandler(Of SellDealItemEventArgs)
+		<NonSerialized()> Public Event DeleteSoldItems As EventHandler(Of DeleteSoldItemEventArgs)
 
 		' Configurable Properties
 		Public Property CurrencyScale As Integer

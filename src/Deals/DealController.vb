@@ -45,14 +45,15 @@ Namespace Deals
         End Sub
 
         ''' <summary>
-        ''' Putting the same instance back leaves ownership alone. Otherwise the old deal is
-        ''' released before the new one is claimed.
+        ''' Putting the same instance back leaves ownership alone. Otherwise the new deal is
+        ''' claimed before the old one is released, so a deal owned elsewhere throws and the old
+        ''' one keeps its owner.
         ''' </summary>
         Protected Overrides Sub SetItem(ByVal index As Integer, ByVal item As Deal)
             Dim old = Items(index)
             If old IsNot item Then
-                old.Owner = Nothing
                 item.Owner = Me
+                old.Owner = Nothing
             End If
             MyBase.SetItem(index, item)
         End Sub
@@ -456,8 +457,8 @@ Namespace Deals
                     End If
 
                     ' Otherwise the deficit may still be covered by the other unfilled mandatory
-                    ' slots. With savings at -2.00 and remaining group maximums of 1.50 + 1.00 =
-                    ' 2.50, the item is accepted.
+                    ' slots. With savings, this item's included, at -2.00 and remaining group
+                    ' maximums of 1.50 + 1.00 = 2.50, the item is accepted.
                     Dim ignoreSavings As Decimal
                     For Each ignoreItem In Me.m_Items
                         If ignoreItem IsNot item _
@@ -466,7 +467,7 @@ Namespace Deals
                             ignoreSavings += ignoreItem.Group.MaximumSavings
                         End If
                     Next
-                    If ignoreSavings > Math.Abs(Me.m_Savings) Then
+                    If ignoreSavings > Math.Abs(Me.m_Savings + savings) Then
                         Return item
                     End If
                     Return Nothing
