@@ -37,11 +37,11 @@ Public Class clsPriceBook
     ''' It returns False with ErrorMsg set when a step fails.
     ''' </summary>
     Public Function LoadPriceBook() As Boolean
-        Dim strNextRefreshHour As Int16
-        Dim strNextRefreshMin As Int16
+        Dim intNextRefreshHour As Int16
+        Dim intNextRefreshMin As Int16
         Dim ts As TimeSpan
 
-        On Error GoTo L0
+        On Error GoTo ErrorCheck
         '
         'Purpose:
         Dim blnLoadPriceBookOK As Boolean
@@ -49,10 +49,11 @@ Public Class clsPriceBook
         blnLoadPriceBookOK = False
         msErrorMsg = ""
         If (mDBEngine Is Nothing) Then
-            ' Only a failure to make the engine is passed over; later errors jump to L0 again.
+            ' Only a failure to make the engine is passed over; later errors jump to
+            ' ErrorCheck again.
             On Error Resume Next
             mDBEngine = New DCEngine
-            On Error GoTo L0
+            On Error GoTo ErrorCheck
         End If
         ' This is set before any load, so a failed load leaves NextRefreshTime at the current site
         ' time.
@@ -101,12 +102,12 @@ Public Class clsPriceBook
         If CShort(mstrNextRefreshTime) Then
             'Convert MinutesPastMidnight to DateTime format and see if less than Minutes to Next Refresh
             'If so, load NextRefreshTime with the converted value
-            strNextRefreshMin = CShort(Mid(mstrNextRefreshTime, Len(mstrNextRefreshTime) - 1, 2))
+            intNextRefreshMin = CShort(Mid(mstrNextRefreshTime, Len(mstrNextRefreshTime) - 1, 2))
             ' Splits HHmm into hours and minutes, and AddMinutes normalises overflow. For example
             ' "1060" (an end time of 1059 plus one) gives 10*60+60 = 660 minutes, which is 11:00.
             ' "2400" gives midnight of the next day.
-            strNextRefreshHour = CShort(Mid(mstrNextRefreshTime, 1, Len(mstrNextRefreshTime) - 2))
-            Dim dtmNext As Date = SiteNow().Date.AddMinutes(strNextRefreshMin + (strNextRefreshHour * 60))
+            intNextRefreshHour = CShort(Mid(mstrNextRefreshTime, 1, Len(mstrNextRefreshTime) - 2))
+            Dim dtmNext As Date = SiteNow().Date.AddMinutes(intNextRefreshMin + (intNextRefreshHour * 60))
             ' A candidate only replaces the start-of-day time if it is still in the future.
             If (dtmNext > SiteNow()) Then
                 mdtmNextRefreshTime = dtmNext
@@ -118,10 +119,8 @@ Public Class clsPriceBook
         blnLoadPriceBookOK = True
         Return blnLoadPriceBookOK
 ' Falling into the handler leaves the function result at its default, False.
-L0:
-        Dim errNumber As Integer = Err.Number
-        Dim errDesc As String = Err.Description
-        msErrorMsg = "The following error occurred in PriceBook.LoadPriceBook: " & errNumber & " " & errDesc
+ErrorCheck:
+        msErrorMsg = "The following error occurred in PriceBook.LoadPriceBook: " & Err.Number & " " & Err.Description
     End Function
 
     ''' <summary>
@@ -132,7 +131,7 @@ L0:
                                      Optional ByVal strItemId As String = "") As Boolean
         Dim lngItemsIDX As Integer
 
-        On Error GoTo L0
+        On Error GoTo ErrorCheck
         GetBestItemPrice = False
         If strItemId = "" And lngPBIndex = -1 Then
             msErrorMsg = "GetBestItemPrice: Neither ItemId or Item pointer passed to PriceBook module"
@@ -154,17 +153,15 @@ L0:
         End If
         curPrice = CalculateBestPrice()
         Return True
-L0:
-        Dim errNumber As Integer = Err.Number
-        Dim errDesc As String = Err.Description
-        msErrorMsg = "The following error occurred in PriceBook.GetBestItemPrice: " & errNumber & " " & errDesc
+ErrorCheck:
+        msErrorMsg = "The following error occurred in PriceBook.GetBestItemPrice: " & Err.Number & " " & Err.Description
     End Function
 
     Public Function GetItemRetailPrice(ByRef curPrice As Decimal, Optional ByVal lngPBIndex As Integer = -1,
                                   Optional ByVal strItemId As String = "") As Boolean
         Dim lngItemsIDX As Integer
 
-        On Error GoTo L0
+        On Error GoTo ErrorCheck
         GetItemRetailPrice = False
         If strItemId = "" And lngPBIndex = -1 Then
             msErrorMsg = "GetItemRetailPrice: Neither ItemId or Item pointer passed to PriceBook module"
@@ -186,10 +183,8 @@ L0:
         End If
         curPrice = CalculateRetailPrice()
         Return True
-L0:
-        Dim errNumber As Integer = Err.Number
-        Dim errDesc As String = Err.Description
-        msErrorMsg = "The following error occurred in PriceBook.GetBestItemPrice: " & errNumber & " " & errDesc
+ErrorCheck:
+        msErrorMsg = "The following error occurred in PriceBook.GetBestItemPrice: " & Err.Number & " " & Err.Description
     End Function
 
     ''' <summary>
@@ -199,7 +194,7 @@ L0:
         Dim iIndex As Integer
         Dim lngSrchStartPtr As Integer
 
-        On Error GoTo L0
+        On Error GoTo ErrorCheck
         '
         'Local Variable List
         ' iIndex  -  Type Integer:  Used as looping index
@@ -222,11 +217,8 @@ L0:
         Next iIndex
         Exit Function
 
-L0:
-        'ErrorCheck:
-        Dim errNumber As Integer = Err.Number
-        Dim errDesc As String = Err.Description
-        msErrorMsg = "The following error occurred in PriceBook.GetItemIndex: " & errNumber & " " & errDesc
+ErrorCheck:
+        msErrorMsg = "The following error occurred in PriceBook.GetItemIndex: " & Err.Number & " " & Err.Description
     End Function
 
     Public Function gcRound(ByVal dAmount As Decimal) As Decimal
@@ -252,7 +244,7 @@ L0:
         Dim lngTimeStartNew As Integer
         Dim lngNextRefreshTimeNew As Integer
 
-        On Error GoTo L0
+        On Error GoTo ErrorCheck
         '
         'Purpose:
         Dim blnLoadPriceListOK As Boolean
@@ -403,11 +395,8 @@ L0:
         End If
 
         Return True
-L0:
-        'ErrorCheck:
-        Dim errNumber As Integer = Err.Number
-        Dim errDesc As String = Err.Description
-        msErrorMsg = "The following error occurred in PriceBook.LoadPriceList: " & errNumber & " " & errDesc
+ErrorCheck:
+        msErrorMsg = "The following error occurred in PriceBook.LoadPriceList: " & Err.Number & " " & Err.Description
     End Function
 
     'Open ResultSet with requested command.
@@ -512,7 +501,7 @@ L0:
         Dim lngItemsIDX As Integer = -1, iOption As Integer
 
         'Subroutines/Functions Used:
-        On Error GoTo L0
+        On Error GoTo ErrorCheck
 
         'Local Variable List
         'iOption -
@@ -736,11 +725,8 @@ L0:
         End With
 
         Return True
-L0:
-        'ErrorCheck:
-        Dim errNumber As Integer = Err.Number
-        Dim errDesc As String = Err.Description
-        msErrorMsg = "The following error occurred in PriceBook.LoadPriceList: " & errNumber & " " & errDesc
+ErrorCheck:
+        msErrorMsg = "The following error occurred in PriceBook.LoadPriceList: " & Err.Number & " " & Err.Description
     End Function
 
 
@@ -752,7 +738,7 @@ L0:
         Dim clsPromotion As Promotion
         Dim blnAllowStandardDiscount As Boolean
 
-        On Error GoTo L0
+        On Error GoTo ErrorCheck
 
         'Set default return values
         maPriceBook(mlngPBIndex).blnBestPriceIsList = False
@@ -833,18 +819,15 @@ L0:
         ' them again before each GetBestItemPrice or PBAndPOSSaleAmt call.
         mcurPOSDiscountPerc = 0
         Exit Function
-L0:
-        'ErrorCheck:
-        Dim errNumber As Integer = Err.Number
-        Dim errDesc As String = Err.Description
-        msErrorMsg = "The following error occurred in PriceBook.LoadPriceList: " & errNumber & " " & errDesc
+ErrorCheck:
+        msErrorMsg = "The following error occurred in PriceBook.LoadPriceList: " & Err.Number & " " & Err.Description
     End Function
 
     'Returns the retail price, or the price list price if there is one
     Private Function CalculateRetailPrice() As Decimal
         Dim dblPromoPrice As Double
 
-        On Error GoTo L0
+        On Error GoTo ErrorCheck
 
         'Initialise best price as full price obr retail price
         dblPromoPrice = maPriceBook(mlngPBIndex).curPriceRetail
@@ -852,11 +835,8 @@ L0:
             dblPromoPrice = maPriceBook(mlngPBIndex).curPriceListPrice
         End If
         Return dblPromoPrice
-L0:
-        'ErrorCheck:
-        Dim errNumber As Integer = Err.Number
-        Dim errDesc As String = Err.Description
-        msErrorMsg = "The following error occurred in PriceBook.LoadPriceList: " & errNumber & " " & errDesc
+ErrorCheck:
+        msErrorMsg = "The following error occurred in PriceBook.LoadPriceList: " & Err.Number & " " & Err.Description
     End Function
 
     Private Function LoadSystemSettings() As Boolean
@@ -1060,37 +1040,13 @@ L0:
             mcurPOSDiscountPerc = value
         End Set
     End Property
-    Private _POSAdditionalValue As Decimal
-    Private _PosClockOffset As Integer
-    Private _TimeZone As TimeZoneInfo
 
     ''' <summary>
     ''' This is added to the next best price only and then cleared.
     ''' </summary>
     Public Property POSAdditionalValue As Decimal
-        Get
-            Return _POSAdditionalValue
-        End Get
-        Set(ByVal value As Decimal)
-            _POSAdditionalValue = value
-        End Set
-    End Property
 
     Public Property PosClockOffset As Integer
-        Get
-            Return _PosClockOffset
-        End Get
-        Set(ByVal value As Integer)
-            _PosClockOffset = value
-        End Set
-    End Property
 
     Public Property TimeZone As TimeZoneInfo
-        Get
-            Return _TimeZone
-        End Get
-        Set(ByVal value As TimeZoneInfo)
-            _TimeZone = value
-        End Set
-    End Property
 End Class
