@@ -1,7 +1,5 @@
-Imports System.Data.SqlClient
 Imports System.Runtime.Serialization
 Imports Calrevel.Data
-Imports Calrevel.Model
 
 Namespace Deals
 

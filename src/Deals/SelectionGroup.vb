@@ -1,4 +1,3 @@
-Imports System.Data.SqlClient
 Imports System.Collections.ObjectModel
 
 Namespace Deals

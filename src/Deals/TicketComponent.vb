@@ -1,6 +1,4 @@
-Imports System.Data.SqlClient
 Imports Calrevel.Data
-Imports Calrevel.Model
 
 Namespace Deals
 
