@@ -38,13 +38,13 @@ Friend Class Tuple(Of T1, T2)
 
   Public ReadOnly Property Item1() As T1
     Get
-      Return m_Item1 '=>
+      Return m_Item1
     End Get
   End Property
 
   Public ReadOnly Property Item2() As T2
     Get
-      Return m_Item2 '=>
+      Return m_Item2
     End Get
   End Property
 
@@ -64,19 +64,19 @@ Friend Class Tuple(Of T1, T2, T3)
 
   Public ReadOnly Property Item1() As T1
     Get
-      Return m_Item1 '=>
+      Return m_Item1
     End Get
   End Property
 
   Public ReadOnly Property Item2() As T2
     Get
-      Return m_Item2 '=>
+      Return m_Item2
     End Get
   End Property
 
   Public ReadOnly Property Item3() As T3
     Get
-      Return m_Item3 '=>
+      Return m_Item3
     End Get
   End Property
 

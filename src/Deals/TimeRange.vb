@@ -65,7 +65,7 @@ Namespace Deals
         ' 1560 minutes gives 02:00 today.
         datePeriodEnd = datePeriodBegin.AddDays(-1).AddMinutes(m_StartMinute + m_Length)
       Else
-        Return False '=>
+        Return False
       End If
 
       ' The end is excluded, so a time equal to it falls outside the window.
@@ -90,7 +90,7 @@ Namespace Deals
         End If
       End If
 
-      Return text '=>
+      Return text
     End Function
 
   End Class
