@@ -1,7 +1,6 @@
 Imports System.Collections.ObjectModel
 Imports System.Collections.Specialized
 Imports System.ComponentModel
-Imports Calrevel.Common.FBPriceBook.Deals.DealController
 
 Namespace Deals
 
@@ -94,19 +93,19 @@ Namespace Deals
 
         Public ReadOnly Property Code() As String
             Get
-                Return CStr(Me.m_Code)
+                Return Me.m_Code
             End Get
         End Property
 
         Public ReadOnly Property Description() As String
             Get
-                Return CStr(Me.m_Description)
+                Return Me.m_Description
             End Get
         End Property
 
         Public ReadOnly Property ShortDescription() As String
             Get
-                Return CStr(Me.m_ShortDescription)
+                Return Me.m_ShortDescription
             End Get
         End Property
 
@@ -171,20 +170,19 @@ Namespace Deals
 
         Public ReadOnly Property PaymentGroupCode() As String
             Get
-                Return CStr(Me.m_PaymentGroupCode)
+                Return Me.m_PaymentGroupCode
             End Get
         End Property
 
         Public ReadOnly Property LoyaltyRecognitionCode() As String
             Get
-                Return CStr(Me.m_LoyaltyRecognitionCode)
+                Return Me.m_LoyaltyRecognitionCode
             End Get
         End Property
 
         Public Overrides Function ToString() As String
-            ' OrderNumber is an Integer, so this compares against 0. A deal with order number 0
-            ' prints as inactive whatever IsActive says.
-            If Me.OrderNumber <> Nothing Then
+            ' A deal with order number 0 prints as inactive whatever IsActive says.
+            If Me.OrderNumber <> 0 Then
                 Return String.Format("Deal {0}: {1}", Me.OrderNumber, Me.m_Description)
             Else
                 Return String.Format("Inactive Deal: {0}", Me.m_Description)
@@ -201,10 +199,10 @@ Namespace Deals
                 For Each item In Me.m_Items
                     RemoveHandler item.OrderItemChanged, AddressOf Me.OnOrderItemChanged
                 Next
-                Me.m_MandatoryItemCount = Nothing
-                Me.m_MandatoryItemSelectedCount = Nothing
-                Me.m_Savings = Nothing
-                Me.m_Margin = Nothing
+                Me.m_MandatoryItemCount = 0
+                Me.m_MandatoryItemSelectedCount = 0
+                Me.m_Savings = 0
+                Me.m_Margin = 0
             End If
         End Sub
 
@@ -219,9 +217,9 @@ Namespace Deals
                 For Each item As Item In e.OldItems
                     RemoveHandler item.OrderItemChanged, AddressOf Me.OnOrderItemChanged
 
-                    ' For a Decimal this means a minimum above 0. Value-group slots are counted
-                    ' only as value-group slots, never as mandatory, even when IsMandatory is set.
-                    If item.Group IsNot Nothing AndAlso item.Group.MinimumValueRequired > Nothing Then
+                    ' Value-group slots are counted only as value-group slots, never as mandatory,
+                    ' even when IsMandatory is set.
+                    If item.Group IsNot Nothing AndAlso item.Group.MinimumValueRequired > 0 Then
                         Me.m_ValueGroupItemCount -= 1
                     ElseIf item.IsMandatory Then
                         Me.m_MandatoryItemCount -= 1
@@ -242,7 +240,7 @@ Namespace Deals
                 For Each item As Item In e.NewItems
                     AddHandler item.OrderItemChanged, AddressOf Me.OnOrderItemChanged
 
-                    If item.Group IsNot Nothing AndAlso item.Group.MinimumValueRequired > Nothing Then
+                    If item.Group IsNot Nothing AndAlso item.Group.MinimumValueRequired > 0 Then
                         Me.m_ValueGroupItemCount += 1
                     ElseIf item.IsMandatory Then
                         Me.m_MandatoryItemCount += 1
@@ -263,7 +261,7 @@ Namespace Deals
         ''' </summary>
         Private Sub OnOrderItemChanged(ByVal sender As Object, ByVal e As EventArgs)
             Dim item As Item = sender
-            If item.Group IsNot Nothing AndAlso item.Group.MinimumValueRequired > Nothing Then
+            If item.Group IsNot Nothing AndAlso item.Group.MinimumValueRequired > 0 Then
                 Dim count As Integer
                 Dim value As Decimal
                 For Each dealItem In Me.m_Items
@@ -295,8 +293,8 @@ Namespace Deals
             End If
             ' Totals are rebuilt from filled slots only. This drops whatever OnItemsChanged added
             ' for empty slots, including those just added or removed above.
-            Me.m_Savings = Nothing
-            Me.m_Margin = Nothing
+            Me.m_Savings = 0
+            Me.m_Margin = 0
             For Each dealItem In Me.m_Items
                 If dealItem.OrderItem IsNot Nothing Then
                     Me.m_Savings += (dealItem.OriginalValue - dealItem.NewValue)
@@ -332,8 +330,8 @@ Namespace Deals
         ''' </summary>
         Friend Function GetInsertionItem(ByVal orderItem As OrderItem, ByVal allowReplacements As Boolean, ByVal dealItem As Item, ByRef component As Component) As Item
             'Handling for linked deals (bundles)
-            Dim dealOrderItem As Deal = orderItem(True)
-            If dealOrderItem IsNot Nothing AndAlso dealOrderItem.Code = Me.m_Code Then
+            Dim linkedDeal As Deal = orderItem(True)
+            If linkedDeal IsNot Nothing AndAlso linkedDeal.Code = Me.m_Code Then
                 Return Nothing
             End If
 
@@ -377,7 +375,7 @@ Namespace Deals
                     If item.OrderItem(True) Is Nothing Then
                         'Can happen after concept of FreeProduct attaches non-OrderItems to a Deal.
                         'Do not replace such an item with an item from a linked deal.
-                        If orderItem(True) Is Nothing = False Then
+                        If orderItem(True) IsNot Nothing Then
                             Continue For
                         End If
                     ElseIf Not Me.IsActive Then
@@ -452,7 +450,7 @@ Namespace Deals
                     Dim savings = orderItem.OriginalValue - component.GetDiscountedValue(orderItem.OriginalValue, Me.m_Controller.CurrencyScale)
                     ' An empty slot is accepted when total savings stay non-negative. For example,
                     ' -1.00 + 1.50 = 0.50 is accepted.
-                    If Me.m_Savings + savings >= Nothing Then
+                    If Me.m_Savings + savings >= 0 Then
                         Return item
                     End If
 
@@ -512,7 +510,7 @@ Namespace Deals
         ''' </summary>
         Friend ReadOnly Property ValueGroupsSelected() As Boolean
             Get
-                If Me.m_ValueGroupItemCount = Nothing Then
+                If Me.m_ValueGroupItemCount = 0 Then
                     Return True
                 End If
                 For Each dealItem In Me.m_Items

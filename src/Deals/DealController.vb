@@ -189,8 +189,8 @@ next_deal:
 
 				Dim dealCode As String = dealInfo.Code
 
-				Dim existingItem As Deal = orderItem.Deal
-				If existingItem IsNot Nothing AndAlso existingItem.Code = dealCode Then Continue For
+				Dim existingDeal As Deal = orderItem.Deal
+				If existingDeal IsNot Nothing AndAlso existingDeal.Code = dealCode Then Continue For
 				' The item was already added to an available deal with this code, so a second
 				' instance is not created.
 				If matchingDeals.Any(Function(d) d.Code = dealCode) Then Continue For
@@ -310,7 +310,6 @@ next_deal:
 
 				If deal.IsActive Then item.RevokeDeal()
 
-				Dim oi As OrderItem = item.OrderItem
 				item.DetachOrderItem()
 
 				' Removing a non-mandatory item leaves the deal otherwise intact.
@@ -349,7 +348,6 @@ next_deal:
 
 					' The deal can no longer hold. Each remaining order item is freed and queued
 					' to retry deals of the same code.
-					Dim processed As Integer = 0
 					For pos As Integer = deal.Items.Count - 1 To 0 Step -1
 						Dim dItem As Item = deal.Items(pos)
 						If dItem.OrderItem IsNot Nothing Then
@@ -717,18 +715,18 @@ next_deal:
 					Continue For
 				End If
 
-				Dim troopValue As Decimal
+				Dim minimumRequiredSavings As Decimal
 				If Not item.IsMandatory Then
-					troopValue = -greatestDiscount
+					minimumRequiredSavings = -greatestDiscount
 				Else
 					' Example: deal savings are 5 and two empty mandatory slots have maximum
 					' savings of 3 and 4, so maxExtra is 7. The first slot gets -(4+5) = -9. If
 					' the chosen item saves 2, the second slot gets -(0+7) = -7.
 					maxExtra -= item.Group.MaximumSavings
-					troopValue = -(maxExtra + greatestDiscount)
+					minimumRequiredSavings = -(maxExtra + greatestDiscount)
 				End If
 
-				Dim args As New SelectItemEventArgs(deal, item, group.QuantityRequired, troopValue)
+				Dim args As New SelectItemEventArgs(deal, item, group.QuantityRequired, minimumRequiredSavings)
 				If item.Group.IsTicketGroup Then
 					OnSelectTicket(args)
 				Else
@@ -751,7 +749,7 @@ next_deal:
 
 					topItemIndex += 1
 					ReDim Preserve topItems(topItemIndex)
-					topItems(topItemIndex) = Tuple.Create(item, CObj(args.Item), args.Component)
+					topItems(topItemIndex) = Tuple.Create(item, args.Item, args.Component)
 
 					Dim itemDiscount As Decimal = args.Component.GetDiscountedValue(args.SalePrice, CurrencyScale)
 					greatestDiscount += (args.SalePrice - itemDiscount)
